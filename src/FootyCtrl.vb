@@ -271,6 +271,13 @@ Public Class FootyCtrl
     Private m_ctrlOwner As System.Windows.Forms.Control
     Private m_menuContext As System.Windows.Forms.ContextMenu
 
+    Private m_fnCaretMove As FuncCaretMove = AddressOf OnCaretMove
+    Private m_fnContext As FuncContext = AddressOf OnContext
+    Private m_fnChange As FuncChange = AddressOf OnChange
+    Private m_fnSelChange As FuncSelChange = AddressOf OnSelChange
+    Private m_fnInsChange As FuncInsChange = AddressOf OnInsChange
+    Private m_fnMouseMove As FuncMouseMove = AddressOf OnMouseMove
+
     ''' <summary>
     ''' Holds 1 or 0 and is passed as bRedraw to every native setter that accepts it.
     ''' </summary>
@@ -284,18 +291,23 @@ Public Class FootyCtrl
             ReDim m_bCreated(1)
             m_bCreated(0) = True
             m_nID = 0
+            m_nMaxNum = 1
         Else
-            ' Later instances scan the known slots. On the last index this instance gets the next
-            ' new ID, and FootyRedim enlarges the native table to m_nMaxNum entries.
+            ' Later instances scan the known slots and take the first free one. When the last
+            ' index is reached with none free, this instance gets the next new ID, the table grows
+            ' to hold it, and FootyRedim enlarges the native table to m_nMaxNum entries.
             For nID As Integer = 0 To m_nMaxNum - 1
                 If m_bCreated(nID) = False Then
                     m_nID = nID
                     m_bCreated(nID) = True
+                    Exit For
                 End If
 
                 If nID = m_nMaxNum - 1 Then
                     m_nID = m_nMaxNum
                     m_nMaxNum += 1
+                    ReDim Preserve m_bCreated(m_nID)
+                    m_bCreated(m_nID) = True
                     FootyRedim(m_nMaxNum)
                 End If
             Next nID
@@ -307,13 +319,13 @@ Public Class FootyCtrl
         FootyCreate(m_nID, Owner.Handle.ToInt32, x, y, dx, dy)
         ' Callbacks are registered against m_nID, so they follow FootyCreate for that ID. pParam
         ' stays zero because each delegate is bound to this instance, and the handlers need no
-        ' context pointer.
-        FootyEventCaretMove(m_nID, New FuncCaretMove(AddressOf OnCaretMove), IntPtr.Zero)
-        FootyEventContextMenu(m_nID, New FuncContext(AddressOf OnContext), IntPtr.Zero)
-        FootyEventChange(m_nID, New FuncChange(AddressOf OnChange), IntPtr.Zero)
-        FootyEventSelChange(m_nID, New FuncSelChange(AddressOf OnSelChange), IntPtr.Zero)
-        FootyEventInsChange(m_nID, New FuncInsChange(AddressOf OnInsChange), IntPtr.Zero)
-        FootyEventMouseMove(m_nID, New FuncMouseMove(AddressOf OnMouseMove), IntPtr.Zero)
+        ' context pointer. The delegates live in fields, as the native side keeps only pointers.
+        FootyEventCaretMove(m_nID, m_fnCaretMove, IntPtr.Zero)
+        FootyEventContextMenu(m_nID, m_fnContext, IntPtr.Zero)
+        FootyEventChange(m_nID, m_fnChange, IntPtr.Zero)
+        FootyEventSelChange(m_nID, m_fnSelChange, IntPtr.Zero)
+        FootyEventInsChange(m_nID, m_fnInsChange, IntPtr.Zero)
+        FootyEventMouseMove(m_nID, m_fnMouseMove, IntPtr.Zero)
 
         m_nAutoRedraw = 1
 
@@ -510,7 +522,9 @@ Public Class FootyCtrl
         End Get
         Set(ByVal Value As Integer)
             m_nFontSize = Value
-            FootySetFont(m_nID, m_strFontName, m_nFontSize, m_nAutoRedraw)
+            ' In parentheses the field goes as a copy: Mono writes a Declare's String argument
+            ' back after the call, cut short when the name is not plain ASCII.
+            FootySetFont(m_nID, (m_strFontName), m_nFontSize, m_nAutoRedraw)
         End Set
     End Property
 #End Region
@@ -797,7 +811,7 @@ Public Class FootyCtrl
         End If
     End Function
     Public Function SetMetrics(ByVal obj As SetMetType, ByVal num As Integer) As Boolean
-        If FootySetMetrics(m_nID, obj, num, m_nAutoRedraw) <> 0 Then
+        If FootySetMetrics(m_nID, obj, num, m_nAutoRedraw) = F_RET_OK Then
             Return True
         Else
             Return False
