@@ -382,7 +382,7 @@ Public Class FootyCtrl
 
             seLen = SelLength
             If seLen = -1 Then
-                Return "エラーなんです…"
+                Return ""
             End If
 
             ' Capacity is the selection length plus one for the terminating null.

@@ -240,7 +240,7 @@ Public Class FootyCtrlTests
     Public Sub DisposedEditorAnswersWithErrors()
         Ed.Dispose()
         Assert.Equal(-1, Ed.SelLength)
-        Assert.Equal("エラーなんです…", Ed.SelText)
+        Assert.Equal("", Ed.SelText)
         Assert.False(Ed.SetMetrics(FootyCtrl.SetMetType.F_SM_TAB, 2))
         Assert.False(Ed.Copy())
         Assert.False(Ed.SelectAll())
