@@ -280,9 +280,8 @@ int FootyPaste(int id)
     return replace_sel(id, e, clipboard, FECH_PASTE);
 }
 
-static int step(int id, Stack *from, Stack *to, int status)
+static int step(int id, Editor *e, Stack *from, Stack *to, int status)
 {
-    EDITOR(id);
     if (!e->writable)
         return F_RET_CANNOTWRITE;
     if (!from->n)
@@ -299,13 +298,13 @@ static int step(int id, Stack *from, Stack *to, int status)
 int FootyUndo(int id)
 {
     EDITOR(id);
-    return step(id, &e->undo, &e->redo, FECH_UNDO);
+    return step(id, e, &e->undo, &e->redo, FECH_UNDO);
 }
 
 int FootyRedo(int id)
 {
     EDITOR(id);
-    return step(id, &e->redo, &e->undo, FECH_REDO);
+    return step(id, e, &e->redo, &e->undo, FECH_REDO);
 }
 
 /* Indents (by a tab) or unindents (a tab, or up to a tab's width of spaces) each line that the
@@ -456,10 +455,9 @@ int FootyGetCaretPos(int id)
     return pos;
 }
 
-static int move_caret(int id, int line, int pos)
+static int move_caret(int id, Editor *e, int line, int pos)
 {
     int start, len;
-    EDITOR(id);
     if (!line_at(e, line, &start, &len))
         return F_RET_OVER_LINE;
     set_sel(id, e, 0, 0);
@@ -469,14 +467,17 @@ static int move_caret(int id, int line, int pos)
 
 int FootySetCaretLine(int id, int line)
 {
+    int pos;
     EDITOR(id);
-    return move_caret(id, line, FootyGetCaretPos(id));
+    line_of(e, e->caret, &pos);
+    return move_caret(id, e, line, pos);
 }
 
 int FootySetCaretPos(int id, int pos)
 {
+    int at;
     EDITOR(id);
-    return move_caret(id, FootyGetCaretLine(id), pos);
+    return move_caret(id, e, line_of(e, e->caret, &at), pos);
 }
 
 int FootySetMark(int id, int line, int mark, int redraw)
@@ -549,24 +550,27 @@ int FootyFontDialog(int id, char *name, int redraw)
     return point;
 }
 
+/* Keeps v in slot obj of an array of n. */
+static int keep(int *at, int n, int obj, int v)
+{
+    if (obj < 0 || obj >= n)
+        return F_RET_FAILED;
+    at[obj] = v;
+    return F_RET_OK;
+}
+
 int FootySetColor(int id, int obj, int color, int redraw)
 {
     EDITOR(id);
-    if (obj < 0 || obj > 20)
-        return F_RET_FAILED;
-    e->colors[obj] = color;
     (void)redraw;
-    return F_RET_OK;
+    return keep(e->colors, 21, obj, color);
 }
 
 int FootySetMarkVisible(int id, int obj, int visible, int redraw)
 {
     EDITOR(id);
-    if (obj < 0 || obj > 5)
-        return F_RET_FAILED;
-    e->markvisible[obj] = visible;
     (void)redraw;
-    return F_RET_OK;
+    return keep(e->markvisible, 6, obj, visible);
 }
 
 int FootySetMetrics(int id, int obj, int num, int redraw)
