@@ -631,11 +631,11 @@ Public Class FootyCtrl
     ''' Native callbacks carry raw integers. CType to an enum does not validate, so a status outside
     ''' CaretMoveStatus arrives as an undefined member; the other handlers behave the same way.
     ''' </summary>
-    Private Sub OnCaretMove(ByVal id As Integer, ByVal ctrl As IntPtr, ByVal nStatus As Integer)
+    Private Sub OnCaretMove(ByVal id As Integer, ByVal pParam As IntPtr, ByVal nStatus As Integer)
         RaiseEvent CaretMove(CType(nStatus, CaretMoveStatus))
     End Sub
 
-    Private Sub OnContext(ByVal id As Integer, ByVal ctrl As IntPtr)
+    Private Sub OnContext(ByVal id As Integer, ByVal pParam As IntPtr)
 
         If Not IsNothing(m_menuContext) Then
             ' ContextMenu.Show expects a point relative to the control it is given, so the screen
@@ -647,20 +647,20 @@ Public Class FootyCtrl
 
     End Sub
 
-    Private Sub OnChange(ByVal id As Integer, ByVal ctrl As IntPtr, ByVal nStatus As Integer)
+    Private Sub OnChange(ByVal id As Integer, ByVal pParam As IntPtr, ByVal nStatus As Integer)
         RaiseEvent TextChanged(CType(nStatus, ChangeStatus))
     End Sub
 
-    Private Sub OnSelChange(ByVal id As Integer, ByVal ctrl As IntPtr)
+    Private Sub OnSelChange(ByVal id As Integer, ByVal pParam As IntPtr)
         RaiseEvent SelectChanged()
     End Sub
 
-    Private Sub OnInsChange(ByVal id As Integer, ByVal ctrl As IntPtr, ByVal nStatus As Integer)
+    Private Sub OnInsChange(ByVal id As Integer, ByVal pParam As IntPtr, ByVal nStatus As Integer)
         ' InsertChanged passes the status through as a plain Integer, with no enum.
         RaiseEvent InsertChanged(nStatus)
     End Sub
 
-    Private Sub OnMouseMove(ByVal id As Integer, ByVal ctrl As IntPtr, ByVal nStatus As Integer)
+    Private Sub OnMouseMove(ByVal id As Integer, ByVal pParam As IntPtr, ByVal nStatus As Integer)
         RaiseEvent MouseMove(CType(nStatus, MouseMoveStatus))
     End Sub
 
