@@ -349,12 +349,10 @@ Public Class FootyCtrl
         Get
             ' The extra character leaves room for the terminating null.
             Dim pOut As New System.Text.StringBuilder(Me.TextLength + 1)
-            Dim ret As Integer
 
             ' The third argument is the line-break style, and RETLINE_AUTO is passed. On any code
             ' other than F_RET_OK the result is an empty string, not Nothing.
-            ret = FootyGetText(m_nID, pOut, LineType.RETLINE_AUTO)
-            If ret = F_RET_OK Then
+            If FootyGetText(m_nID, pOut, LineType.RETLINE_AUTO) = F_RET_OK Then
                 Return pOut.ToString
             Else
                 Return ""
@@ -378,7 +376,6 @@ Public Class FootyCtrl
         Get
             Dim seLen As Integer
             Dim pOut As System.Text.StringBuilder
-            Dim ret As Integer
 
             seLen = SelLength
             If seLen = -1 Then
@@ -387,8 +384,7 @@ Public Class FootyCtrl
 
             ' Capacity is the selection length plus one for the terminating null.
             pOut = New System.Text.StringBuilder(seLen + 1)
-            ret = FootyGetSelText(m_nID, pOut)
-            If ret = F_RET_OK Then
+            If FootyGetSelText(m_nID, pOut) = F_RET_OK Then
                 Return pOut.ToString
             Else
                 Return ""
@@ -407,13 +403,10 @@ Public Class FootyCtrl
 
     Default Public ReadOnly Property LineData(ByVal line As Integer) As String
         Get
-            Dim linelen As Integer
-
-            linelen = LineLength(line)
             Dim pOut As System.Text.StringBuilder
             ' FootyGetLineData returns the string itself. The capacity only presizes the builder,
             ' and Append grows it if the line is longer.
-            pOut = New System.Text.StringBuilder(linelen + 1)
+            pOut = New System.Text.StringBuilder(LineLength(line) + 1)
             pOut.Append(FootyGetLineData(m_nID, line))
 
             Return pOut.ToString
@@ -434,12 +427,10 @@ Public Class FootyCtrl
         Get
             Dim sPos As Integer
             Dim ePos As Integer
-            Dim nRes As Integer
 
             ' Only F_RET_OUTID becomes -1. Any other result still returns ePos minus sPos, and
             ' both offsets start at 0 if the call leaves them untouched.
-            nRes = FootyGetSelB(m_nID, sPos, ePos)
-            If nRes = F_RET_OUTID Then
+            If FootyGetSelB(m_nID, sPos, ePos) = F_RET_OUTID Then
                 Return -1
             End If
 
@@ -569,17 +560,13 @@ Public Class FootyCtrl
 
     Public WriteOnly Property MarkColor(ByVal nMark As MarkColType) As System.Drawing.Color
         Set(ByVal Value As System.Drawing.Color)
-            Dim color As Integer
-            color = GetColorInt(Value)
-            FootySetColor(m_nID, nMark, color, m_nAutoRedraw)
+            FootySetColor(m_nID, nMark, GetColorInt(Value), m_nAutoRedraw)
         End Set
     End Property
 
     Public WriteOnly Property MarkColor(ByVal nMark As MarkType) As System.Drawing.Color
         Set(ByVal Value As System.Drawing.Color)
-            Dim color As Integer
-            color = GetColorInt(Value)
-            FootySetColor(m_nID, nMark, color, m_nAutoRedraw)
+            FootySetColor(m_nID, nMark, GetColorInt(Value), m_nAutoRedraw)
         End Set
     End Property
 
@@ -769,10 +756,7 @@ Public Class FootyCtrl
     End Function
 
     Public Function AddEmphasis(ByVal strWord1 As String, ByVal strWord2 As String, ByVal type As FootyCtrl.EmpType, ByVal color As System.Drawing.Color, ByVal nStatus As Integer, ByVal nLevel As Integer, Optional ByVal nPLevel As Integer = 0) As Boolean
-        Dim color_int As Integer
-
-        color_int = GetColorInt(color)
-        If FootyAddEmphasis(m_nID, strWord1, strWord2, type, color_int, nStatus, nLevel, nPLevel) = F_RET_OK Then
+        If FootyAddEmphasis(m_nID, strWord1, strWord2, type, GetColorInt(color), nStatus, nLevel, nPLevel) = F_RET_OK Then
             ' FootyAddEmphasis takes no redraw flag, so the redraw that AutoRedraw asks for is
             ' done here with Refresh.
             If m_nAutoRedraw = 1 Then
