@@ -19,6 +19,8 @@
 #define F_SM_TAB 0
 #define F_SM_INSERTMODE 12
 #define SET_METRICS 19
+#define SET_COLORS 21
+#define MARK_TYPES 6
 #define FECM_COMMAND 0
 enum { FECH_PASTE = 5, FECH_CUT, FECH_UNDO, FECH_REDO, FECH_SETSEL = 10, FECH_SETTEXT,
        FECH_INDENT, FECH_REINDENT };
@@ -39,7 +41,7 @@ typedef struct {
     char font[LF_FACESIZE];
     int point;
     /* kept for a renderer that is not here */
-    int x, y, dx, dy, visible, lapel, jpn, emphasis, colors[21], markvisible[6];
+    int x, y, dx, dy, visible, lapel, jpn, emphasis, colors[SET_COLORS], markvisible[MARK_TYPES];
     char *highlight;
     FuncStatus on_caret, on_change, on_ins, on_mouse;
     FuncPlain on_sel, on_context;
@@ -563,29 +565,26 @@ int FootySetColor(int id, int obj, int color, int redraw)
 {
     EDITOR(id);
     (void)redraw;
-    return keep(e->colors, 21, obj, color);
+    return keep(e->colors, SET_COLORS, obj, color);
 }
 
 int FootySetMarkVisible(int id, int obj, int visible, int redraw)
 {
     EDITOR(id);
     (void)redraw;
-    return keep(e->markvisible, 6, obj, visible);
+    return keep(e->markvisible, MARK_TYPES, obj, visible);
 }
 
 int FootySetMetrics(int id, int obj, int num, int redraw)
 {
     EDITOR(id);
-    if (obj < 0 || obj >= SET_METRICS)
-        return F_RET_FAILED;
+    (void)redraw;
     if (obj == F_SM_INSERTMODE) {
         num = num == 0 || num == 1 ? num : !e->metrics[obj];
         if (num != e->metrics[obj] && e->on_ins)
             e->on_ins(id, e->p_ins, num);
     }
-    e->metrics[obj] = num;
-    (void)redraw;
-    return F_RET_OK;
+    return keep(e->metrics, SET_METRICS, obj, num);
 }
 
 /* Font sizes in pixels at 96 dots an inch, a half-width character half as wide as high. */
